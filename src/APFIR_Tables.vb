@@ -31,7 +31,7 @@ Module APFIR_Tables
     Friend APFIR_TapsTableBS2Ripple002Fs48() As Int16
     ''' <summary>
     ''' Friend keeps these tables inside the assembly. COM clients reach them only through members
-    ''' such as IFir.InitApTables.
+    ''' such as _FIR.InitApTables.
     ''' </summary>
     Friend APFIR_OffsetTableBS2Ripple002Fs48() As Int16
     Friend APFIR_TapsTableBS2Ripple010Fs48() As Int16

@@ -126,9 +126,9 @@ Public Class EQFIR
                         w = j * FreqRes / PF(i).Freq
                         w2 = w * w
 
-                        Jw = Aw * (1 - Aw * w2)
+                        Jw = Aw * (Aw - w2)
                         Gw = Math.Sqrt(Aw) * Aw * w / PF(i).Q
-                        Iw = Aw - w2
+                        Iw = 1 - Aw * w2
                         Hw = Math.Sqrt(Aw) * w / PF(i).Q
 
                         PF(i).Magn(j) = 10 * Math.Log10((Jw * Jw + Gw * Gw) / (Iw * Iw + Hw * Hw))
@@ -144,9 +144,9 @@ Public Class EQFIR
                         w = j * FreqRes / PF(i).Freq
                         w2 = w * w
 
-                        Jw = Aw * (Aw - w2)
+                        Jw = Aw * (1 - Aw * w2)
                         Gw = Math.Sqrt(Aw) * Aw * w / PF(i).Q
-                        Iw = 1 - Aw * w2
+                        Iw = Aw - w2
                         Hw = Math.Sqrt(Aw) * w / PF(i).Q
 
                         PF(i).Magn(j) = 10 * Math.Log10((Jw * Jw + Gw * Gw) / (Iw * Iw + Hw * Hw))

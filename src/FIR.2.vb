@@ -1,7 +1,6 @@
 Partial Public Class FIR
-    Implements IFir
+    Implements _FIR
 
-    Private Const Pi As Double = 3.1415926535897931
 
 
 #Region " FUNCTION RESULT "
@@ -11,31 +10,31 @@ Partial Public Class FIR
     ' ..... Internal Parameters ..............................................................
 
     ' ..... Return Result ....................................................................
-    Public ReadOnly Property FilterCoeff() As Double() Implements IFir.FilterCoeff
+    Public ReadOnly Property FilterCoeff() As Double() Implements _FIR.FilterCoeff
         Get
             Return fCoeff
         End Get
     End Property
 
-    Public ReadOnly Property FilterResFreq() As Double() Implements IFir.FilterResFreq
+    Public ReadOnly Property FilterResFreq() As Double() Implements _FIR.FilterResFreq
         Get
             Return fResFreq
         End Get
     End Property
 
-    Public ReadOnly Property FilterResMagn() As Double() Implements IFir.FilterResMagn
+    Public ReadOnly Property FilterResMagn() As Double() Implements _FIR.FilterResMagn
         Get
             Return fResMagn
         End Get
     End Property
 
-    Public ReadOnly Property FilterResPhase() As Double() Implements IFir.FilterResPhase
+    Public ReadOnly Property FilterResPhase() As Double() Implements _FIR.FilterResPhase
         Get
             Return fResPhase
         End Get
     End Property
 
-    Public ReadOnly Property FilterLatency() As Int32 Implements IFir.FilterLatency
+    Public ReadOnly Property FilterLatency() As Int32 Implements _FIR.FilterLatency
         Get
             Return fLatency
         End Get
@@ -47,7 +46,7 @@ Partial Public Class FIR
 #Region " FUNCTION PARAMETERS "
     ' .........................................................................................
     ' ..... Sampling Rate ....................................................................
-    Public Property SamplingRate() As Int32 Implements IFir.SamplingRate
+    Public Property SamplingRate() As Int32 Implements _FIR.SamplingRate
         Get
             Return SampleRate
         End Get
@@ -72,7 +71,7 @@ Partial Public Class FIR
 
     ' .........................................................................................
     ' ..... Frequency Points .................................................................
-    Public Property NrFreqPoints() As Int32 Implements IFir.NrFreqPoints
+    Public Property NrFreqPoints() As Int32 Implements _FIR.NrFreqPoints
         Get
             Return _NrFreqPoints
         End Get
@@ -103,7 +102,7 @@ Partial Public Class FIR
         End Set
     End Property
 
-    Public ReadOnly Property TargetCurve_Magn() As Double() Implements IFir.TargetCurve_Magn
+    Public ReadOnly Property TargetCurve_Magn() As Double() Implements _FIR.TargetCurve_Magn
         Get
             Return _TargetCurve.TargetResMagn
         End Get
@@ -114,13 +113,13 @@ Partial Public Class FIR
 #Region " TARGET CURVE "
     ' .........................................................................................
     ' ..... Parametric Filters of Target Curve ...............................................
-    Public Function TargetCurve_PF_Init(ByVal Index As Int32, ByVal [Type] As Int32, ByVal Gain As Double, ByVal Freq As Double, ByVal Q As Double) As Int32 Implements IFir.TargetCurve_PF_Init
+    Public Function TargetCurve_PF_Init(ByVal Index As Int32, ByVal [Type] As Int32, ByVal Gain As Double, ByVal Freq As Double, ByVal Q As Double) As Int32 Implements _FIR.TargetCurve_PF_Init
         ' Needs InitWithTargetCurve first, because _TargetCurve is Nothing otherwise. Unlike the
         ' update calls below, this does not call WinFilterAddTarget.
         Return _TargetCurve.PF_Init(Index, [Type], Gain, Freq, Q)
     End Function
 
-    Public Function TargetCurve_PF_Update(ByVal Index As Int32, ByVal [Type] As Int32, ByVal Gain As Double, ByVal Freq As Double, ByVal Q As Double) As Int32 Implements IFir.TargetCurve_PF_Update
+    Public Function TargetCurve_PF_Update(ByVal Index As Int32, ByVal [Type] As Int32, ByVal Gain As Double, ByVal Freq As Double, ByVal Q As Double) As Int32 Implements _FIR.TargetCurve_PF_Update
         Dim Result As Int32 = _TargetCurve.PF_Update(Index, [Type], Gain, Freq, Q)
         ' Each update calls WinFilterAddTarget straight after the change and passes on the result
         ' code of the curve.
@@ -128,25 +127,25 @@ Partial Public Class FIR
         Return Result
     End Function
 
-    Public Function TargetCurve_PF_UpdateType(ByVal Index As Int32, ByVal [Type] As Int32) As Int32 Implements IFir.TargetCurve_PF_UpdateType
+    Public Function TargetCurve_PF_UpdateType(ByVal Index As Int32, ByVal [Type] As Int32) As Int32 Implements _FIR.TargetCurve_PF_UpdateType
         Dim Result As Int32 = _TargetCurve.PF_UpdateType(Index, [Type])
         WinFilterAddTarget()
         Return Result
     End Function
 
-    Public Function TargetCurve_PF_UpdateGain(ByVal Index As Int32, ByVal Gain As Double) As Int32 Implements IFir.TargetCurve_PF_UpdateGain
+    Public Function TargetCurve_PF_UpdateGain(ByVal Index As Int32, ByVal Gain As Double) As Int32 Implements _FIR.TargetCurve_PF_UpdateGain
         Dim Result As Int32 = _TargetCurve.PF_UpdateGain(Index, Gain)
         WinFilterAddTarget()
         Return Result
     End Function
 
-    Public Function TargetCurve_PF_UpdateFreq(ByVal Index As Int32, ByVal Freq As Double) As Int32 Implements IFir.TargetCurve_PF_UpdateFreq
+    Public Function TargetCurve_PF_UpdateFreq(ByVal Index As Int32, ByVal Freq As Double) As Int32 Implements _FIR.TargetCurve_PF_UpdateFreq
         Dim Result As Int32 = _TargetCurve.PF_UpdateFreq(Index, Freq)
         WinFilterAddTarget()
         Return Result
     End Function
 
-    Public Function TargetCurve_PF_UpdateQ(ByVal Index As Int32, ByVal Q As Double) As Int32 Implements IFir.TargetCurve_PF_UpdateQ
+    Public Function TargetCurve_PF_UpdateQ(ByVal Index As Int32, ByVal Q As Double) As Int32 Implements _FIR.TargetCurve_PF_UpdateQ
         Dim Result As Int32 = _TargetCurve.PF_UpdateQ(Index, Q)
         WinFilterAddTarget()
         Return Result
@@ -154,7 +153,7 @@ Partial Public Class FIR
 
     ' .........................................................................................
     ' ..... Smoothing of Target Curve ........................................................
-    Public Function TargetCurve_UpdateSmoothing(ByVal SmoothingType As Int32) As Int32 Implements IFir.TargetCurve_UpdateSmoothing
+    Public Function TargetCurve_UpdateSmoothing(ByVal SmoothingType As Int32) As Int32 Implements _FIR.TargetCurve_UpdateSmoothing
         _TargetCurve.SmoothingType = SmoothingType
         WinFilterAddTarget()
         ' Always returns 0, whatever the smoothing type.
@@ -166,7 +165,7 @@ Partial Public Class FIR
 #Region " INITIALIZATION AND CONFIGURATION "
     ' .........................................................................................
     ' .. Initialization .......................................................................
-    Public Function Init(ByVal Seed As Int32) As Int32 Implements IFir.Init
+    Public Function Init(ByVal Seed As Int32) As Int32 Implements _FIR.Init
         ' Any other seed leaves _Seed at 0 and returns 0, the same value as success. Every method
         ' guarded by _Seed then returns without doing anything.
         If Seed <> 1875472293 Then Exit Function
@@ -187,7 +186,7 @@ Partial Public Class FIR
 
     ' .........................................................................................
     ' ..... Initialization with Target Curve .................................................
-    Public Function InitWithTargetCurve(ByVal Seed As Int32, ByVal NrPF As Int32, ByVal NrFreqPoints As Int32) As Int32 Implements IFir.InitWithTargetCurve
+    Public Function InitWithTargetCurve(ByVal Seed As Int32, ByVal NrPF As Int32, ByVal NrFreqPoints As Int32) As Int32 Implements _FIR.InitWithTargetCurve
         If Seed <> 1875472293 Then Exit Function
 
         _Seed = Seed
@@ -211,7 +210,7 @@ Partial Public Class FIR
 
     ' .........................................................................................
     ' .. All Pass FIR Tables ..................................................................
-    Public Function InitApTables(ByVal FullFilename As String) As Int32 Implements IFir.InitApTables
+    Public Function InitApTables(ByVal FullFilename As String) As Int32 Implements _FIR.InitApTables
         ' Before Init this returns 0, the same as success. A missing file or any exception while
         ' reading returns 1.
         If _Seed = Nothing Then Return 0
@@ -310,7 +309,7 @@ Partial Public Class FIR
 #Region " FILTER GENERATOR "
     ' .........................................................................................
     ' .... Generate Window Filter ............................................................
-    Public Function WinFilterGen(ByVal NumTaps As Int32, ByVal FType As Int32, ByVal Fc1 As Double, ByVal Fc2 As Double, ByVal WType As Int32, ByVal StopBandAtt As Double, ByVal AllowEvenTaps As Boolean) As Int32 Implements IFir.WinFilterGen
+    Public Function WinFilterGen(ByVal NumTaps As Int32, ByVal FType As Int32, ByVal Fc1 As Double, ByVal Fc2 As Double, ByVal WType As Int32, ByVal StopBandAtt As Double, ByVal AllowEvenTaps As Boolean) As Int32 Implements _FIR.WinFilterGen
         ' Before Init this returns 0 and leaves fCoeff and the response untouched.
         If _Seed = Nothing Then Return 0
 
@@ -390,7 +389,7 @@ Partial Public Class FIR
                 Wh = 2 * Fc2 / SampleRate
                 For n = 0 To Taps - 1
                     k = n - (Taps - 1) / 2
-                    fCoeff(n) = Utils.Sinc(k * Pi) - Wh * Utils.Sinc(Wh * k * Pi) - Wl * Utils.Sinc(Wl * k * Pi)
+                    fCoeff(n) = Utils.Sinc(k * Pi) - Wh * Utils.Sinc(Wh * k * Pi) + Wl * Utils.Sinc(Wl * k * Pi)
                 Next
             Case Else
                 ' .......................................................... Unknown Filter
@@ -441,7 +440,7 @@ Partial Public Class FIR
     ''' This sets only fCoeff. fLatency and the response arrays keep the values from the last
     ''' WinFilterGen.
     ''' </summary>
-    Public Function MFirFilterGen(ByVal MaxTaps As Int32, ByVal FType As Int32, ByVal Fc1 As Double, ByVal Fc2 As Double, ByVal WType As Int32) As Int32 Implements IFir.MFirFilterGen
+    Public Function MFirFilterGen(ByVal MaxTaps As Int32, ByVal FType As Int32, ByVal Fc1 As Double, ByVal Fc2 As Double, ByVal WType As Int32) As Int32 Implements _FIR.MFirFilterGen
         ' .... Init Targetable FIR Filters .....................................................
         If _Seed = Nothing Then Return 0
 

@@ -1,5 +1,5 @@
 Partial Public Class FIR
-    Implements IFir
+    Implements _FIR
 
     ''' <summary>
     ''' The result is the tap count reported by the filter routine or the search, and the
@@ -7,7 +7,7 @@ Partial Public Class FIR
     ''' type is recognised.
     ''' </summary>
     Public Function APFirFilterGen(MaxTaps As Integer, FType1 As Integer, Fc1 As Double, Q1 As Double, FType2 As Integer, Fc2 As Double, Q2 As Double, _
-                                   WType As Integer, Fs As Integer) As Integer Implements IFir.APFirFilterGen
+                                   WType As Integer, Fs As Integer) As Integer Implements _FIR.APFirFilterGen
         Dim State As New EqSearchState()
         ' MaxTaps is kept in State.FftLength and is the upper limit on the tap count in every
         ' branch below.

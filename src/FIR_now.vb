@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Threading.Tasks
 
 Partial Public Class FIR
-    Implements IFir
+    Implements _FIR
 
 
 #Region "Enums"
@@ -46,7 +46,7 @@ Partial Public Class FIR
                                    ByVal MaxTaps As Integer, _
                                    ByVal LatencyMode As Integer, _
                                    ByVal MaxLatency As Integer, _
-                                   ByVal Fs As Integer) As Integer Implements IFir.MPeqGen
+                                   ByVal Fs As Integer) As Integer Implements _FIR.MPeqGen
 
         Dim CompFFTlen As Integer
         Dim CompEQTaps As Integer
@@ -157,7 +157,7 @@ Partial Public Class FIR
         If tAfterMax > MaxLatency Then tAfterMax = MaxLatency
 
         ' Fine tuning
-        Dim NTappers As Integer = (tAfterMax - tBeforeMax + 1) \ 4 * 4
+        Dim NTappers As Integer = ((tAfterMax - tBeforeMax + 1) \ 4) * 4
         ReDim ResidualErr(NTappers - 1)
         ReDim TaptersCoeffs(NTappers - 1)
         MaxMagndBError = 1.0E+20
@@ -196,7 +196,7 @@ Partial Public Class FIR
     ''' for empty input. MagndB needs at least as many entries as Freq.
     ''' </summary>
     Public Function IsFirLowPass(ByRef Freq() As Double, _
-                                 ByRef MagndB() As Double) As Integer Implements IFir.IsFirLowPass
+                                 ByRef MagndB() As Double) As Integer Implements _FIR.IsFirLowPass
         For counter As Integer = 0 To Freq.Length - 1
             If Freq(counter) > 22000 And MagndB(counter) > -3 Then
                 Return 0
@@ -209,7 +209,7 @@ Partial Public Class FIR
     ''' </summary>
     Public Function Import(ByRef FIR() As Double, _
                            ByVal FFT_Len As Integer, _
-                           ByVal SamplingRate As Integer) As Integer Implements IFir.Import
+                           ByVal SamplingRate As Integer) As Integer Implements _FIR.Import
 
         ' With _Seed 0, nothing is imported and the response arrays stay as they were.
         If _Seed = 0 Then Return 0

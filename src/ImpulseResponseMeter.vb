@@ -439,7 +439,7 @@ Public Class ImpulseResponseMeter
 
 
         '=== Open rec wav ===
-        Dim ReaderRec As New WaveFileReader("Rec.Wav")
+        Dim ReaderRec As New WaveFileReader("Rec.wav")
         Dim RecordedSamples(ReaderRec.SampleCount - 1) As Single
         ReaderRec.ToSampleProvider.Read(RecordedSamples, 0, ReaderRec.SampleCount)
         ReaderRec.Close()
@@ -480,6 +480,7 @@ Public Class ImpulseResponseMeter
         If (nEnd > PadIrSamples.Length - 1) Then
             nEnd = PadIrSamples.Length - 1
             DeltaSamples = nEnd - PeakLoc
+            nStart = PeakLoc - DeltaSamples
         End If
 
         ' Always odd: 2 * DeltaSamples + 1, with the peak in the middle. For example, 1920 gives
@@ -810,7 +811,7 @@ Public Class ImpulseResponseMeter
             Next
         Else
             ' Zero-pad
-            For n As Integer = 0 To hFFTSize - 1
+            For n As Integer = 0 To FFTsize - 1
                 _ExtIr(n + 4096 - hFFTSize) = MagnY(n) * fc
             Next
         End If
@@ -846,6 +847,7 @@ Public Class ImpulseResponseMeter
         If (nEnd > IR.Length - 1) Then
             nEnd = IR.Length - 1
             DeltaSamples = nEnd - PeakLoc
+            nStart = PeakLoc - DeltaSamples
         End If
 
         ' Half-window left and right of peak location

@@ -324,7 +324,7 @@ ErrorHandler:
                 DataReady = False
                 ' Windowed in place. CircBufCopy is then reused to hold the summed power of bins 0
                 ' to N/2.
-                Window.Windowing(CircBufCopy, CurNrPoints, Window.WinType.WIN_HAMMING, 0.0)
+                Window.Windowing(CircBufCopy, CurNrPoints, Window.eWindowType.WT_HAMMING, 0.0)
 
                 Dim acq As Complex.ComplexDouble() = FFT.FFT_Radix2(False, CircBufCopy, CurNrPoints)
                 For i = 0 To CurNrPoints \ 2

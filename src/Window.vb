@@ -146,7 +146,7 @@ Module Window
 
             Case eWindowType.WT_BLACKMAN_NUTTALL
                 For i As Integer = 0 To N / 2
-                    Win(i) = 0.3535819 - 0.4891775 * Math.Cos((i + 1) * 2 * Math.PI / Xf) + 0.1365995 * Math.Cos((i + 1) * 4 * Math.PI / Xf) - 0.0106411 * Math.Cos((i + 1) * 6 * Math.PI / Xf)
+                    Win(i) = 0.3635819 - 0.4891775 * Math.Cos((i + 1) * 2 * Math.PI / Xf) + 0.1365995 * Math.Cos((i + 1) * 4 * Math.PI / Xf) - 0.0106411 * Math.Cos((i + 1) * 6 * Math.PI / Xf)
                 Next
             Case eWindowType.WT_NUTTALL
                 For i As Integer = 0 To N / 2

@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 Public Interface _XOver3FIR
 
     ''' <summary>
-    ''' InitWithTargetCurve takes NrPF but, unlike IFir, no NrFreqPoints.
+    ''' InitWithTargetCurve takes NrPF but, unlike _FIR, no NrFreqPoints.
     ''' </summary>
     <DispId(83)>
     Function Init(ByVal Seed As Int32) As Int32

@@ -1,6 +1,6 @@
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)>
 Partial Public Class FIR
-    Implements IFir
+    Implements _FIR
 
     Private _NrFreqPoints As Integer
     ''' <summary>
@@ -22,7 +22,7 @@ Partial Public Class FIR
 
     '---------------------------------------
     ' variables for MirSRC
-    Private MIR_TapsTable1024() As Integer
-    Private MIR_TapsTableLowLatency1024() As Integer
+    Private MIR_TapsTable1024() As Integer = {1024}
+    Private MIR_TapsTableLowLatency1024() As Integer = {512}
 
 End Class

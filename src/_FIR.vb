@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 
 '****************************FIR Library interface********************************
 <InterfaceType(ComInterfaceType.InterfaceIsIDispatch)>
-Public Interface IFir
+Public Interface _FIR
 
     ''' <summary>
     ''' DispIds in this interface are not contiguous (1–17, 110–113, 211, 701, 711). Clients use the
