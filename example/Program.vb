@@ -1,5 +1,3 @@
-Imports SeedMathLibv15
-
 ' Designs a two-way crossover at 2 kHz and prints a few magnitude points of both bands.
 Module Program
     Sub Main()

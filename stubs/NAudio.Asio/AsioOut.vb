@@ -1,7 +1,6 @@
 ' Stand-in for an ASIO device: one driver, "Loopback", with 2 inputs and 2 outputs. What an output
 ' plays comes back on the input of the same index; when ASIO_LOOPBACK_INPUT names a wav file, its
 ' samples (mixed to mono, repeated) are added to every input, like a microphone.
-Imports System.Threading
 
 Public Class AsioOut
     Implements IDisposable

@@ -1,6 +1,3 @@
-Imports SeedMathLibv15
-Imports Xunit
-
 Public Class ApFirTests
     Private Shared ReadOnly Tables As String = IO.Path.Combine(AppContext.BaseDirectory, "APFIR_Tables.bin")
 

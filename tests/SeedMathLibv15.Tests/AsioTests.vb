@@ -1,7 +1,3 @@
-Imports System.Threading
-Imports SeedMathLibv15
-Imports Xunit
-
 ''' <summary>
 ''' Runs on the loopback ASIO stand-in. Measure and MicTest write into the current folder, so each
 ''' test works in a folder of its own; the tests of this class run one after another.

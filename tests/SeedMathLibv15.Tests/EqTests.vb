@@ -1,6 +1,3 @@
-Imports SeedMathLibv15
-Imports Xunit
-
 Public Class EqTests
     Private Shared Function NewEq() As EQFIR
         Dim Eq As New EQFIR()

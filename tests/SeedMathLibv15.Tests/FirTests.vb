@@ -1,6 +1,3 @@
-Imports SeedMathLibv15
-Imports Xunit
-
 Public Class FirTests
     Private Shared Function NewFir() As FIR
         Dim Filter As New FIR()

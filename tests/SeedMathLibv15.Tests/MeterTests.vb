@@ -1,6 +1,3 @@
-Imports SeedMathLibv15
-Imports Xunit
-
 Public Class MeterTests
     Private Shared Function NewMeter() As ImpulseResponseMeter
         Dim Meter As New ImpulseResponseMeter()

@@ -1,5 +1,3 @@
-Imports NAudio.Wave
-
 ''' <summary>
 ''' The seeds the library holds, and the measurements the tests take of its results.
 ''' </summary>
