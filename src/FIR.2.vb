@@ -428,6 +428,7 @@ Partial Public Class FIR
             Next
         Else
             ' .... Target Curve ..............................................................
+            fWinCoeff = fCoeff.Clone()
             WinFilterAddTarget()
 
         End If

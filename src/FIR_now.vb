@@ -299,9 +299,10 @@ Partial Public Class FIR
     ''' </summary>
     Public Function WinFilterAddTarget() As Integer
 
-        ' Multiplies the filter spectrum by the target's linear magnitude and transforms back.
+        ' Multiplies the spectrum of the windowed design (fWinCoeff, kept by WinFilterGen) by the
+        ' target's linear magnitude and transforms back into fCoeff.
         ' _NrFreqPoints, _TargetCurve, fResMagnLinear and fResMagn must already be set.
-        Dim ResultCurve As Complex.ComplexDouble() = FFT.FFT_Radix2(False, fCoeff, _NrFreqPoints)
+        Dim ResultCurve As Complex.ComplexDouble() = FFT.FFT_Radix2(False, fWinCoeff, _NrFreqPoints)
 
         For counter As Integer = 0 To _NrFreqPoints / 2
             ResultCurve(counter) = New Complex.ComplexDouble( _

@@ -359,10 +359,10 @@ Public Class ImpulseResponseMeter
     Private Sub MeasureBackgroundTask()
         Dim PerctComplete As Integer
 
-        ' Polls every 100 ms. For example, with 408000 total and 108000 recorded, progress is 100
-        ' * 108000 / 216000 = 50%.
+        ' Polls every 100 ms. The last 4 s of silence are not waited for. For example, at 48000 Hz
+        ' with 408000 total and 108000 recorded, progress is 100 * 108000 / 216000 = 50%.
         Do While (True)
-            PerctComplete = 100.0F * RecordedSampleCount / (PlaybackTotSamples - 192000)
+            PerctComplete = 100.0F * RecordedSampleCount / (PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate)
 
             If (PerctComplete < 0) Then
                 PerctComplete = 0
@@ -371,7 +371,7 @@ Public Class ImpulseResponseMeter
             End If
             Progress = PerctComplete
 
-            If (RecordedSampleCount >= (PlaybackTotSamples - 192000)) Then
+            If (RecordedSampleCount >= (PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate)) Then
                 ' The device stops first so no further callback writes to RecWriter. RecWriter
                 ' must be closed before IR_Compute reads Rec.wav.
                 DeviceClose()
@@ -398,7 +398,7 @@ Public Class ImpulseResponseMeter
         Dim PerctComplete As Integer
 
         Do While (True)
-            PerctComplete = 100.0F * RecordedSampleCount / (PlaybackTotSamples - 192000)
+            PerctComplete = 100.0F * RecordedSampleCount / (PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate)
 
             If (PerctComplete < 0) Then
                 PerctComplete = 0
@@ -407,12 +407,12 @@ Public Class ImpulseResponseMeter
             End If
             Progress = PerctComplete
 
-            If (RecordedSampleCount >= (PlaybackTotSamples - 192000)) Then
-                _MicTestStatus = eMicTestStatus.TEST_STOPPED
+            If (RecordedSampleCount >= (PlaybackTotSamples - 4 * SweepReader.WaveFormat.SampleRate)) Then
                 PeakValue = 0.00001
                 Progress = 100
                 DeviceClose()
                 SweepReader.Close()
+                _MicTestStatus = eMicTestStatus.TEST_STOPPED
                 Exit Do
             End If
 
@@ -641,7 +641,7 @@ Public Class ImpulseResponseMeter
         Next
 
         ' IR.Length must not exceed 8192, or the copy below leaves the buffer.
-        Dim PeakIdx As Integer = (_IR_Samples.Length / 2)
+        Dim PeakIdx As Integer = (_IR_Samples.Length \ 2)
 
         'Allocate FFT FFT_SIZE samples
         ReDim _IR_PlotSamples(FFT_SIZE - 1)

@@ -10,6 +10,7 @@ Partial Public Class FIR
 
     Private _Seed As Integer
     Private fCoeff() As Double
+    Private fWinCoeff() As Double
     Private fResFreq() As Double
     Private fResMagn() As Double
     Private fResPhase() As Double

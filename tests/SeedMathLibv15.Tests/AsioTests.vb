@@ -65,10 +65,10 @@ Public Class AsioTests
 
     <Fact>
     Public Sub Measure_FindsTheLoopbackImpulse()
-        WriteSweep(48000)
+        WriteSweep(44100)
         Dim Meter As ImpulseResponseMeter = NewMeter()
-        Assert.Equal("", Meter.Measure(0, 1, 1, 48000, 20, "sweep.wav", "inverse.wav"))
-        Assert.Equal("ASIO device busy", Meter.Measure(0, 1, 1, 48000, 20, "sweep.wav", "inverse.wav"))
+        Assert.Equal("", Meter.Measure(0, 1, 1, 44100, 20, "sweep.wav", "inverse.wav"))
+        Assert.Equal("ASIO device busy", Meter.Measure(0, 1, 1, 44100, 20, "sweep.wav", "inverse.wav"))
         Assert.True(WaitFor(Function() Meter.MeasureStatus = 3))
         Assert.Equal(100, Meter.ActivityProgress)
 
@@ -95,16 +95,19 @@ Public Class AsioTests
     End Sub
 
     <Fact>
-    Public Sub MicTest_ShowsTheRecordedLevel()
+    Public Sub MicTest_ShowsTheRecordedLevelAndHandsTheDeviceOn()
         WriteWav("tone.wav", Tone(1000, 0.5, 48000), 48000)
+        WriteSweep(48000)
         Dim Meter As ImpulseResponseMeter = NewMeter()
         Assert.Equal("", Meter.MicTest(0, 0, 0, 48000, "tone.wav"))
         Dim Loudest As Single = 0
-        Assert.True(WaitFor(Function()
-                                Loudest = Math.Max(Loudest, Meter.RecPeakValue)
-                                Return Meter.MicTestStatus = 0
-                            End Function))
+        Dim Clock As Stopwatch = Stopwatch.StartNew()
+        Do Until Meter.MicTestStatus = 0 Or Clock.Elapsed.TotalSeconds > 30
+            Loudest = Math.Max(Loudest, Meter.RecPeakValue)
+        Loop
         Assert.True(Loudest > 0.1)
+        Assert.Equal("", Meter.Measure(0, 0, 0, 48000, 20, "sweep.wav", "inverse.wav"))
+        Assert.True(WaitFor(Function() Meter.MeasureStatus = 3))
     End Sub
 
     <Fact>

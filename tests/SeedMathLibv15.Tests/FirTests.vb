@@ -69,6 +69,8 @@ Public Class FirTests
         Assert.Equal(0, Shaped.TargetCurve_PF_Update(0, 0, 6, 1000, 1))
         Assert.InRange(Shaped.FilterResMagn(At1k) - Before, 5, 7)
         Assert.InRange(Shaped.TargetCurve_Magn(At1k), 5.9, 6.1)
+        Assert.Equal(0, Shaped.TargetCurve_PF_UpdateGain(0, 3))
+        Assert.InRange(Shaped.FilterResMagn(At1k) - Before, 2.7, 3.3)
     End Sub
 
     <Fact>

@@ -15,6 +15,12 @@ Public Class MeterTests
         Assert.InRange(Meter.IR_Magn(1000), -0.001, 0.001)
         Assert.Equal(1.0, Meter.IR_GroupDelay(1000), 6)
         Assert.Equal(1001 * 48000 / 8192.0, Meter.IR_GroupDelayFreq(1000), 9)
+
+        Dim Odd(98) As Double
+        Odd(49) = 1
+        Assert.Equal(0, Meter.Import(Odd, 48000))
+        Assert.Equal(0.0, Meter.IR_PlotTime(ArgMax(Meter.IR_PlotSamples)))
+        Assert.Equal(0.0, Meter.IR_GroupDelay(1000), 6)
     End Sub
 
     <Fact>
