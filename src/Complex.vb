@@ -100,11 +100,12 @@ Public Module Complex
         Public Shared Operator ^(ByVal n1 As ComplexDouble, ByVal n2 As Integer) As ComplexDouble
             Dim rRes As ComplexDouble
 
-            rRes = n1
-            ' With n2 = 1 the loop never runs and n1 itself is returned, not a copy.
-            For i = 1 To n2 - 1
+            ' A new value from 1; a negative power is the reciprocal, conj(z) / |z|^2.
+            rRes = New ComplexDouble(1)
+            For i = 1 To Math.Abs(n2)
                 rRes *= n1
             Next
+            If n2 < 0 Then rRes = New ComplexDouble(rRes.Real, -rRes.Imaginary) / rRes.Power()
 
             Return rRes
         End Operator

@@ -217,8 +217,9 @@ Partial Public Class FIR
 
         ' .... Init Tables ..............................................................
         If System.IO.File.Exists(FullFilename) = False Then Return 1
+        Dim FileReader As System.IO.BinaryReader = Nothing
         Try
-            Dim FileReader As New System.IO.BinaryReader(System.IO.File.Open(FullFilename, IO.FileMode.Open))
+            FileReader = New System.IO.BinaryReader(System.IO.File.Open(FullFilename, IO.FileMode.Open))
 
             ' .... All Pass Filters .....................................................
             InitApTable(FileReader, APFIR_Tables.APFIR_TapsTableBW2Ripple002Fs48)
@@ -296,6 +297,7 @@ Partial Public Class FIR
             FileReader.Close()
             FileReader.Dispose()
         Catch ex As Exception
+            If FileReader IsNot Nothing Then FileReader.Close()
             Return 1
         End Try
 

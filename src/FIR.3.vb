@@ -579,9 +579,9 @@ Partial Public Class FIR
                 OffsetTableEx = Offset1
             End If
             ' Entry k of a table serves Fc1 = k + 1, and CInt rounds to the nearest integer. For
-            ' example, Fc1 = 1000.4 reads entry 999. Frequencies past the table end use its last
-            ' entry. Fc1 below 0.5 gives a negative index.
-            If Fc1 - 1 >= OffsetTapsEx.Length Then
+            ' example, Fc1 = 1000.4 reads entry 999. Frequencies that round past the table end use
+            ' its last entry. Fc1 below 0.5 gives a negative index.
+            If CInt(Fc1 - 1) >= OffsetTapsEx.Length Then
                 OffsetTaps30 = OffsetTapsEx(OffsetTapsEx.Length - 1)
                 OffsetTaps = OffsetTableEx(OffsetTableEx.Length - 1)
             Else
@@ -660,7 +660,7 @@ Partial Public Class FIR
                 OffsetTableEx = GOffset1
             End If
             ' The same table lookup as band 1, but keyed on Fc2 and band 2's tables.
-            If Fc2 - 1 >= OffsetTapsEx.Length Then
+            If CInt(Fc2 - 1) >= OffsetTapsEx.Length Then
                 OffsetTaps30 = OffsetTapsEx(OffsetTapsEx.Length - 1)
                 OffsetTaps = OffsetTableEx(OffsetTableEx.Length - 1)
             Else
@@ -718,7 +718,7 @@ Partial Public Class FIR
             ' When both bands are set, the starting tap count always comes from band 1's Ripple25
             ' table at Fc1, whatever WType is. If that count already exceeds State.FftLength,
             ' neither loop runs and only the parallel pass can set fCoeff and gTaps.
-            If Fc1 - 1 >= Ripple25.Length Then
+            If CInt(Fc1 - 1) >= Ripple25.Length Then
                 OffsetTaps30 = Ripple25(Ripple25.Length - 1)
             Else
                 OffsetTaps30 = Ripple25(CInt(Fc1 - 1))

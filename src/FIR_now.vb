@@ -157,25 +157,28 @@ Partial Public Class FIR
         If tAfterMax > MaxLatency Then tAfterMax = MaxLatency
 
         ' Fine tuning
-        Dim NTappers As Integer = ((tAfterMax - tBeforeMax + 1) \ 4) * 4
+        Dim NTappers As Integer = tAfterMax - tBeforeMax + 1
         ReDim ResidualErr(NTappers - 1)
         ReDim TaptersCoeffs(NTappers - 1)
         MaxMagndBError = 1.0E+20
-        ' set taper positions
+        ' set taper positions, four at a time; the last group takes the one to three left over
         For counter As Integer = 0 To NTappers - 1 Step 4
-            Parallel.For(0, 4, Sub(n As Integer)
+            Dim NGroup As Integer = Math.Min(4, NTappers - counter)
+            Parallel.For(0, NGroup, Sub(n As Integer)
                                    Dim tCoeffs(MaxTaps - 1) As Double
                                    TaptersCoeffs(counter + n) = tCoeffs
                                    mMath.TruncateEq(xCoeff, TaptersCoeffs(counter + n), MaxTaps, tBeforeMax + counter + n,
                                    ResidualErr(counter + n), xFftLen, yFftLen)
                                End Sub)
-            For c0 As Integer = 0 To 3
+            For c0 As Integer = 0 To NGroup - 1
                 If ResidualErr(counter + c0) < MaxMagndBError Then
                     MaxMagndBError = ResidualErr(counter + c0)
                     BestTp = tBeforeMax + counter + c0  ' Update the new coeff positions
                     If MaxMagndBError < TargetMaxMagndBError Then Exit For
                 End If
             Next
+            ' As in the coarse pass, the first position under the target ends the scan.
+            If MaxMagndBError < TargetMaxMagndBError Then Exit For
         Next
 
         ' retern best coeffs
@@ -270,9 +273,9 @@ Partial Public Class FIR
             byteR(2) = tmp
         End If
 
-        ' On little-endian hosts the count is read low byte first. For example, bytes 00 10 00
-        ' 00 give 4096.
-        n = byteR(0) + byteR(1) * 256 + byteR(2) * 65536 + byteR(3) * 16777216
+        ' The file holds the count low byte first; on big-endian hosts the swap above has put it
+        ' in host order. For example, bytes 00 10 00 00 give 4096.
+        n = BitConverter.ToInt32(byteR, 0)
 
         ' If the stream ends early, ReadBytes returns fewer bytes, and the table is sized from
         ' what was read.

@@ -34,8 +34,9 @@ Public Class IASIO
         Dim RetArray As String() = Nothing
         ' Any failure, including a bad index, returns Nothing. A device with no input channels
         ' also returns Nothing rather than an empty array.
+        Dim n As AsioOut = Nothing
         Try
-            Dim n As AsioOut = New AsioOut(DevIndex)
+            n = New AsioOut(DevIndex)
             If n.DriverInputChannelCount > 0 Then
                 ReDim RetArray(n.DriverInputChannelCount - 1)
                 For i As Integer = 0 To RetArray.Length - 1
@@ -45,6 +46,8 @@ Public Class IASIO
             n.Dispose()
             n = Nothing
         Catch
+            ' The driver is released even when a call on it throws.
+            If n IsNot Nothing Then n.Dispose()
             Return Nothing
         End Try
         Return RetArray
@@ -52,8 +55,9 @@ Public Class IASIO
     Public Function GetOutChannelNames(ByVal DevIndex As Integer) As String() Implements _IASIO.GetOutChannelNames
         Dim RetArray As String() = Nothing
         ' Same rules as for inputs: failure or zero output channels give Nothing.
+        Dim n As AsioOut = Nothing
         Try
-            Dim n As AsioOut = New AsioOut(DevIndex)
+            n = New AsioOut(DevIndex)
             If n.DriverOutputChannelCount > 0 Then
                 ReDim RetArray(n.DriverOutputChannelCount - 1)
                 For i As Integer = 0 To RetArray.Length - 1
@@ -63,6 +67,7 @@ Public Class IASIO
             n.Dispose()
             n = Nothing
         Catch
+            If n IsNot Nothing Then n.Dispose()
             Return Nothing
         End Try
         Return RetArray
@@ -100,12 +105,14 @@ Public Class IASIO
     ''' </summary>
     Public Function ShowControlPanel(ByVal DevIndex As Integer) As Integer Implements _IASIO.ShowControlPanel
         ' Returns 0 after the panel call, and 1 if opening the driver or showing the panel throws.
+        Dim n As AsioOut = Nothing
         Try
-            Dim n As AsioOut = New AsioOut(DevIndex)
+            n = New AsioOut(DevIndex)
             n.ShowControlPanel()
             n.Dispose()
             n = Nothing
         Catch
+            If n IsNot Nothing Then n.Dispose()
             Return 1
         End Try
         Return 0

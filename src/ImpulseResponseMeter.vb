@@ -165,18 +165,26 @@ Public Class ImpulseResponseMeter
         AsioDev.InputChannelOffset = RecCh
         AsioDev.ChannelOffset = PlayCh
 
-        '=== Read inverse sweep ===
-        Dim ReaderInvSweep As New WaveFileReader(InvSweepWav)
-        ' Kept in a field because IR_Compute reads it later on the background thread.
-        ReDim InvSweepSamples(ReaderInvSweep.SampleCount - 1)
-        ReaderInvSweep.ToSampleProvider.Read(InvSweepSamples, 0, ReaderInvSweep.SampleCount)
-        ReaderInvSweep.Close()
+        Dim ReaderSweep As WaveFileReader
+        Dim SweepSamples() As Single
+        Try
+            '=== Read inverse sweep ===
+            Dim ReaderInvSweep As New WaveFileReader(InvSweepWav)
+            ' Kept in a field because IR_Compute reads it later on the background thread.
+            ReDim InvSweepSamples(ReaderInvSweep.SampleCount - 1)
+            ReaderInvSweep.ToSampleProvider.Read(InvSweepSamples, 0, ReaderInvSweep.SampleCount)
+            ReaderInvSweep.Close()
 
-        '=== Read sweep & write temp file ===
-        Dim ReaderSweep As New WaveFileReader(SweepWav)
-        Dim SweepSamples(ReaderSweep.SampleCount - 1) As Single
-        ReaderSweep.ToSampleProvider.Read(SweepSamples, 0, ReaderSweep.SampleCount)
-        Dim WriterSweep As WaveFileWriter
+            '=== Read sweep & write temp file ===
+            ReaderSweep = New WaveFileReader(SweepWav)
+            ReDim SweepSamples(ReaderSweep.SampleCount - 1)
+            ReaderSweep.ToSampleProvider.Read(SweepSamples, 0, ReaderSweep.SampleCount)
+        Catch
+            ' A file that is not a readable wave file: the driver is released, the error passed on.
+            DeviceClose()
+            Throw
+        End Try
+        Dim WriterSweep As WaveFileWriter = Nothing
         Try
             WriterSweep = New WaveFileWriter("tmp.wav", ReaderSweep.WaveFormat)
             WriterSweep.WriteSamples(SweepSamples, 0, SweepSamples.Length)
@@ -190,6 +198,8 @@ Public Class ImpulseResponseMeter
             WriterSweep.WriteSamples(Silence, 0, Silence.Length)
         Catch
             DeviceClose()
+            ReaderSweep.Close()
+            If WriterSweep IsNot Nothing Then WriterSweep.Dispose()
             Return "Can't create temp wav file"
         End Try
         ' The writer must be closed before tmp.wav is reopened below, so the file header holds the
@@ -204,6 +214,7 @@ Public Class ImpulseResponseMeter
             AsioDev.InitRecordAndPlayback(SweepReader, 1, SamplingRate)
         Catch ex As Exception
             DeviceClose()
+            SweepReader.Close()
             Return "Invalid recording sampling rate"
         End Try
         AddHandler AsioDev.AudioAvailable, AddressOf Measure_AudioAvailable
@@ -270,10 +281,17 @@ Public Class ImpulseResponseMeter
         AsioDev.ChannelOffset = PlayCh
 
         '=== Read sweep & write temp file ===
-        Dim ReaderSweep As New WaveFileReader(TestWav)
-        Dim SweepSamples(ReaderSweep.SampleCount - 1) As Single
-        ReaderSweep.ToSampleProvider.Read(SweepSamples, 0, ReaderSweep.SampleCount)
-        Dim WriterSweep As WaveFileWriter
+        Dim ReaderSweep As WaveFileReader
+        Dim SweepSamples() As Single
+        Try
+            ReaderSweep = New WaveFileReader(TestWav)
+            ReDim SweepSamples(ReaderSweep.SampleCount - 1)
+            ReaderSweep.ToSampleProvider.Read(SweepSamples, 0, ReaderSweep.SampleCount)
+        Catch
+            DeviceClose()
+            Throw
+        End Try
+        Dim WriterSweep As WaveFileWriter = Nothing
         Try
             WriterSweep = New WaveFileWriter("tmp.wav", ReaderSweep.WaveFormat)
             WriterSweep.WriteSamples(SweepSamples, 0, SweepSamples.Length)
@@ -284,6 +302,8 @@ Public Class ImpulseResponseMeter
             WriterSweep.WriteSamples(Silence, 0, Silence.Length)
         Catch
             DeviceClose()
+            ReaderSweep.Close()
+            If WriterSweep IsNot Nothing Then WriterSweep.Dispose()
             Return "Can't create temp wav file"
         End Try
         WriterSweep.Close()
@@ -295,6 +315,7 @@ Public Class ImpulseResponseMeter
             AsioDev.InitRecordAndPlayback(SweepReader, 1, Fs)
         Catch ex As Exception
             DeviceClose()
+            SweepReader.Close()
             Return "Invalid recording sampling rate"
         End Try
         AddHandler AsioDev.AudioAvailable, AddressOf MicTest_AudioAvailable

@@ -279,8 +279,9 @@ ErrorHandler:
                     End If
                 Next k
             End If
-            ' Read once per frame, so a change takes effect on the next frame.
-            NrAvgCur = _NrAvg
+            ' Read once per frame, so a change takes effect on the next frame. The history holds
+            ' MaxNrAvg frames, so a larger NrAvg averages those.
+            NrAvgCur = Math.Min(_NrAvg, MaxNrAvg)
             wPtr = Me.wPtr
 
             'enough samples for FFT?
@@ -355,9 +356,10 @@ ErrorHandler:
 
                 For i = 0 To 30
                     Dim Sum As Double = 0.0
-                    For k = OctStart(i) To OctStop(i)
-                        ' Bin 0 (DC) is left out of every band. A band with no bin above 0 gets
-                        ' only the 1e-20 floor, about -193 dB.
+                    For k = OctStart(i) To Math.Min(OctStop(i), CurNrPoints \ 2)
+                        ' Bin 0 (DC) and bins above N/2, where the band edges pass Fs/2, are left
+                        ' out of every band. A band with no bin in between gets only the 1e-20
+                        ' floor, about -193 dB.
                         If (k > 0) Then
                             Sum += CircBufCopy(k)
                         End If

@@ -87,10 +87,10 @@ Module Window
 
             Case eWindowType.WT_KAISER
                 ' Kaiser beta from the stop-band attenuation in dB. Example: 60 dB gives Alpha =
-                ' 0.1102 * 51.3 = 5.65.
+                ' 0.1102 * 51.3 = 5.65. At 21 dB or less Alpha stays 0 and the window is flat.
                 If (StopBandAtt > 50) Then
                     Alpha = 0.1102 * (StopBandAtt - 8.7)
-                Else
+                ElseIf (StopBandAtt > 21) Then
                     Alpha = 0.5842 * (StopBandAtt - 21) ^ 0.4 + 0.07886 * (StopBandAtt - 21)
                 End If
 

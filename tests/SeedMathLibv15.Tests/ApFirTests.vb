@@ -26,6 +26,11 @@ Public Class ApFirTests
         Assert.True(MaxDeviationDb(Filter.FilterCoeff) < 0.1)
         Assert.Equal(1024, Filter.APFirFilterGen(4096, 7, 100, 0.707, 0, 0, 0, 1, 48000))
         Assert.True(MaxDeviationDb(Filter.FilterCoeff) < 0.1)
+
+        ' Fc - 1 = 0.7 lies inside the one-entry tables but rounds past their end.
+        Assert.Equal(2048, Filter.APFirFilterGen(4096, 7, 1.7, 0.707, 0, 0, 0, 0, 48000))
+        Assert.Equal(2048, Filter.APFirFilterGen(4096, 0, 0, 0, 7, 1.7, 0.707, 0, 48000))
+        Assert.InRange(Filter.APFirFilterGen(1024, 7, 1.7, 0.707, 7, 2000, 0.707, 0, 48000), 1, 1024)
     End Sub
 
     <Fact>

@@ -92,6 +92,8 @@ Public Class AsioTests
         WriteSweep(22050)
         Assert.Equal("Invalid recording sampling rate", Meter.Measure(0, 0, 0, 22050, 100, "sweep.wav", "inverse.wav"))
         Assert.Equal(0, Meter.MeasureStatus)
+        ' The temp file is no longer held open.
+        IO.File.Open("tmp.wav", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
     End Sub
 
     <Fact>
@@ -126,5 +128,14 @@ Public Class AsioTests
         Dim Edges() As Double = Analyzer.SpectrumOctFreq
         Dim Band As Integer = Enumerable.Range(0, 31).Single(Function(i) Edges(2 * i) <= 1000 And Edges(2 * i + 1) > 1000)
         Assert.Equal(Analyzer.SpectrumOct.Max(), Analyzer.SpectrumOct(2 * Band))
+
+        ' At 44.1 kHz the top band's edge passes Fs/2; an NrAvg above the history still averages.
+        WriteWav("tone.wav", Tone(1000, 1, 44100), 44100)
+        Analyzer.NrAvg = 60
+        Assert.Equal("", Analyzer.StartAcquire(0, 0, 44100))
+        Assert.True(WaitFor(Function() Analyzer.IsDataAvailable))
+        Analyzer.StopAcquire()
+        Dim Top As Integer = CInt(Math.Floor(Edges(60) * 1024 / 44100))
+        Assert.InRange(Analyzer.SpectrumOct(60), -200, Analyzer.Spectrum.Skip(Top).Max() + 10 * Math.Log10(513 - Top))
     End Sub
 End Class

@@ -14,6 +14,10 @@ Public Class FirTests
         Assert.Equal(50, Filter.FilterLatency)
         Assert.InRange(Filter.FilterResMagn(BinOf(Filter.FilterResFreq, 200)), -0.1, 0.1)
         Assert.True(Filter.FilterResMagn(BinOf(Filter.FilterResFreq, 5000)) < -40)
+
+        ' Kaiser below 21 dB is the flat window.
+        Assert.Equal(0, Filter.WinFilterGen(101, 0, 1000, 0, 1, 20, False))
+        Assert.InRange(Filter.FilterResMagn(BinOf(Filter.FilterResFreq, 200)), -0.5, 0.5)
     End Sub
 
     <Fact>
@@ -148,5 +152,7 @@ Public Class FirTests
         Assert.InRange(Latency, 0, 200)
         Assert.Equal(1024, Filter.FilterCoeff.Length)
         Assert.True(MaxDeviationDb(Filter.FilterCoeff) < 0.2)
+        Assert.Equal(0, Filter.MPeqGen(Phase, 1024, 0, 0, 48000))
+        Assert.Equal(1024, Filter.FilterCoeff.Length)
     End Sub
 End Class
