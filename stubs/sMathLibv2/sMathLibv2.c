@@ -1,8 +1,9 @@
 /*
  * Stand-in for the native math DLL sMathLibv2.dll, which these machines cannot have.
- * Written from its callers in src/mMath.vb, src/FIR_now.vb and src/FIR.3.vb: it builds the
- * FIR filters that cancel the phase of IIR sections (an all-pass correction), truncates them
- * and reports their magnitude error in dB. Built as sMathLibv2.dll.so by the library's build.
+ * Written from its callers in src/mMath.vb, src/FIR.MinPhaseEq.vb and src/FIR.APFirFilterGen.vb:
+ * it builds the FIR filters that cancel the phase of IIR sections (an all-pass correction),
+ * truncates them and reports their magnitude error in dB. Built as sMathLibv2.dll.so by the
+ * library's build.
  */
 #include <math.h>
 #include <stdint.h>
