@@ -112,27 +112,27 @@ Partial Public Class FIR
                                    ByRef MaxMagndBError As Double, _
                                    ByVal xFftLen As Integer, _
                                    ByVal yFftLen As Integer) As Integer
-        ' Step of tapper Positions
+        ' Step of taper positions
         Dim PosStep As Integer = 24
         ' Number of tapers
-        Dim NTptaper As Integer = MaxLatency \ PosStep + 1
+        Dim NCoarseTapers As Integer = MaxLatency \ PosStep + 1
         ' Time before max
         Dim tBeforeMax As Integer
         Dim BestTp As Integer
         ' errors
-        Dim ResidualErr(NTptaper - 1) As Double
-        '  tapers coeffs
-        Dim TaptersCoeffs(NTptaper - 1)() As Double
+        Dim ResidualErr(NCoarseTapers - 1) As Double
+        ' taper coeffs
+        Dim TaperCoeffs(NCoarseTapers - 1)() As Double
 
         ' Optimise
-        Parallel.For(0, NTptaper, Sub(counter As Integer)
+        Parallel.For(0, NCoarseTapers, Sub(counter As Integer)
                                       ' Coarse pass tries one position every 24 samples from 0
                                       ' to MaxLatency. For example, MaxLatency 100 gives
                                       ' 100\24+1 = 5 positions: 0, 24, 48, 72, 96. Each task
                                       ' writes only its own slot.
                                       Dim tCoeffs(MaxTaps - 1) As Double
-                                      TaptersCoeffs(counter) = tCoeffs
-                                      mMath.TruncateEq(xCoeff, TaptersCoeffs(counter), MaxTaps, counter * PosStep,
+                                      TaperCoeffs(counter) = tCoeffs
+                                      mMath.TruncateEq(xCoeff, TaperCoeffs(counter), MaxTaps, counter * PosStep,
                                       ResidualErr(counter), xFftLen, yFftLen)
                                   End Sub)
 
@@ -140,7 +140,7 @@ Partial Public Class FIR
         MaxMagndBError = 1.0E+20
         ' Positions are scanned in rising order and the scan stops at the first error under
         ' the target, so the lowest qualifying latency wins over a lower error further out.
-        For counter As Integer = 0 To NTptaper - 1
+        For counter As Integer = 0 To NCoarseTapers - 1
             If ResidualErr(counter) < MaxMagndBError Then
                 MaxMagndBError = ResidualErr(counter)
                 BestTp = counter * PosStep
@@ -157,17 +157,17 @@ Partial Public Class FIR
         If tAfterMax > MaxLatency Then tAfterMax = MaxLatency
 
         ' Fine tuning
-        Dim NTappers As Integer = tAfterMax - tBeforeMax + 1
-        ReDim ResidualErr(NTappers - 1)
-        ReDim TaptersCoeffs(NTappers - 1)
+        Dim NFineTapers As Integer = tAfterMax - tBeforeMax + 1
+        ReDim ResidualErr(NFineTapers - 1)
+        ReDim TaperCoeffs(NFineTapers - 1)
         MaxMagndBError = 1.0E+20
         ' set taper positions, four at a time; the last group takes the one to three left over
-        For counter As Integer = 0 To NTappers - 1 Step 4
-            Dim NGroup As Integer = Math.Min(4, NTappers - counter)
+        For counter As Integer = 0 To NFineTapers - 1 Step 4
+            Dim NGroup As Integer = Math.Min(4, NFineTapers - counter)
             Parallel.For(0, NGroup, Sub(n As Integer)
                                    Dim tCoeffs(MaxTaps - 1) As Double
-                                   TaptersCoeffs(counter + n) = tCoeffs
-                                   mMath.TruncateEq(xCoeff, TaptersCoeffs(counter + n), MaxTaps, tBeforeMax + counter + n,
+                                   TaperCoeffs(counter + n) = tCoeffs
+                                   mMath.TruncateEq(xCoeff, TaperCoeffs(counter + n), MaxTaps, tBeforeMax + counter + n,
                                    ResidualErr(counter + n), xFftLen, yFftLen)
                                End Sub)
             For c0 As Integer = 0 To NGroup - 1
@@ -181,11 +181,11 @@ Partial Public Class FIR
             If MaxMagndBError < TargetMaxMagndBError Then Exit For
         Next
 
-        ' retern best coeffs
+        ' return best coeffs
         For counter As Integer = 0 To MaxTaps - 1
             ' Fine-pass slots start at tBeforeMax, so BestTp - tBeforeMax picks the slot of
             ' the chosen position.
-            yCoeff(counter) = TaptersCoeffs(BestTp - tBeforeMax)(counter)
+            yCoeff(counter) = TaperCoeffs(BestTp - tBeforeMax)(counter)
         Next
         ComputeBestEq = BestTp
 
