@@ -8,8 +8,7 @@ Imports System.Runtime.InteropServices
 Public Class IFIR
     Implements _IFIR
     ''' <summary>
-    ''' Changing this breaks the group-delay lines below, which hard-code -8192000 as FFT_SIZE *
-    ''' 1000. It also changes every bin spacing, smoothing window and plot axis.
+    ''' Changing this changes every bin spacing, smoothing window, group-delay scale and plot axis.
     ''' </summary>
     Private Const FFT_SIZE As Integer = 8192 ' do not change 
     Private _Seed As Integer = 0
@@ -613,7 +612,7 @@ Public Class IFIR
             ' Gives group delay in ms as -N*1000/(2*pi*Fs) times the phase step per bin. For
             ' example, a pure 48-sample delay at 48 kHz steps the phase by -2*pi*48/8192 per bin,
             ' which gives 1.0 ms.
-            _FilterGroupDelay(i) = (-8192000 / (2 * Math.PI * _Fs)) * (CorrFFT_Phase(i + 1) - CorrFFT_Phase(i))
+            _FilterGroupDelay(i) = (-FFT_SIZE * 1000 / (2 * Math.PI * _Fs)) * (CorrFFT_Phase(i + 1) - CorrFFT_Phase(i))
         Next
         ' Calculate the IR of the Equalization Filter
         _IRxFIR = FFT_Filt(_FilterCoeff, _TempIR)
@@ -625,7 +624,7 @@ Public Class IFIR
         Dim CorrInvFFT_Phase() As Double = Utils.Unwrap(Utils.Angle(CorrInvFFT))
         ReDim _IRxFIR_GroupDelay(FFT_SIZE / 2 - 1)
         For i As Integer = 0 To FFT_SIZE \ 2 - 1
-            _IRxFIR_GroupDelay(i) = (-8192000 / (2 * Math.PI * _Fs)) * (CorrInvFFT_Phase(i + 1) - CorrInvFFT_Phase(i))
+            _IRxFIR_GroupDelay(i) = (-FFT_SIZE * 1000 / (2 * Math.PI * _Fs)) * (CorrInvFFT_Phase(i + 1) - CorrInvFFT_Phase(i))
         Next
         Return ClippInd
     End Function
@@ -636,14 +635,14 @@ Public Class IFIR
     ''' </summary>
     Private Function FFT_Filt(ByVal Filter As Double(), ByVal x As Double()) As Double()
         Dim XLen As Integer = Utils.NextPowerOfTwo(Filter.Length + x.Length - 1)
-        Dim rfftLenght As Integer = 2 ^ XLen
-        Dim FilterFFT As Complex.ComplexDouble() = FFT.FFT_Radix2(False, Filter, rfftLenght)
-        Dim xFFT As Complex.ComplexDouble() = FFT.FFT_Radix2(False, x, rfftLenght)
-        Dim Filtered As Complex.ComplexDouble() = New Complex.ComplexDouble(rfftLenght - 1) {}
-        For n As Integer = 0 To rfftLenght - 1
+        Dim rfftLength As Integer = 2 ^ XLen
+        Dim FilterFFT As Complex.ComplexDouble() = FFT.FFT_Radix2(False, Filter, rfftLength)
+        Dim xFFT As Complex.ComplexDouble() = FFT.FFT_Radix2(False, x, rfftLength)
+        Dim Filtered As Complex.ComplexDouble() = New Complex.ComplexDouble(rfftLength - 1) {}
+        For n As Integer = 0 To rfftLength - 1
             Filtered(n) = FilterFFT(n) * xFFT(n)
         Next
-        Dim FilteredIFFT() As Complex.ComplexDouble = FFT.FFT_Radix2(True, Filtered, rfftLenght)
+        Dim FilteredIFFT() As Complex.ComplexDouble = FFT.FFT_Radix2(True, Filtered, rfftLength)
         Dim Outx() As Double = New Double(x.Length - 1) {}
         For n As Integer = 0 To x.Length - 1
             Outx(n) = FilteredIFFT(n).Real
