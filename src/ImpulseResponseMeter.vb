@@ -23,10 +23,6 @@ Public Class ImpulseResponseMeter
         TEST_RUNNING
     End Enum
 
-    ''' <summary>
-    ''' The literal 4096 (FFT_SIZE / 2) and 8192.0 elsewhere are tied to this size and must change
-    ''' with it.
-    ''' </summary>
     Const FFT_SIZE As Integer = 8192
 
     Private AsioHelper As New IASIO
@@ -511,13 +507,13 @@ Public Class ImpulseResponseMeter
         For n = 0 To IrSmpLen - 1
             ' Places the peak at index 4095. Indices stay inside the 8192 buffer only while
             ' DeltaSamples <= 4095, which holds for 40 ms at Fs up to 102375 Hz.
-            IrFftSamples((4096D - DeltaSamples) + n - 1D) = PadIrSamples(nStart + n)
+            IrFftSamples((FFT_SIZE \ 2 - DeltaSamples) + n - 1) = PadIrSamples(nStart + n)
         Next
 
         IrFFT = FFT.FFT_Radix2(False, IrFftSamples, FFT_SIZE)
 
         ' Uses bins 0 to 4096, DC through Nyquist of the 8192-point spectrum.
-        NormFactor = ComputeNormFactor(IrFFT, 4097)
+        NormFactor = ComputeNormFactor(IrFFT, FFT_SIZE \ 2 + 1)
 
         ' Scaling the time samples by a constant scales the spectrum equally, so no inverse
         ' transform is needed.
@@ -527,7 +523,7 @@ Public Class ImpulseResponseMeter
 
         ReDim _IR_Samples(IrSmpLen - 1)
         For n = 0 To IrSmpLen - 1
-            _IR_Samples(n) = IrFftSamples((4096D - DeltaSamples) + n - 1D)
+            _IR_Samples(n) = IrFftSamples((FFT_SIZE \ 2 - DeltaSamples) + n - 1)
         Next
 
     End Sub
@@ -653,12 +649,12 @@ Public Class ImpulseResponseMeter
         _IR_Samples = IR
         Fs = SamplingRate
         ' For example, 48000 / 8192 is about 5.86 Hz per bin.
-        Dim deltaf As Double = Fs / 8192.0
+        Dim deltaf As Double = Fs / FFT_SIZE
 
         ReDim _IR_PlotTime(FFT_SIZE - 1)
         For n = 0 To FFT_SIZE - 1
             ' Time in ms relative to index 4096. At 48000 Hz, index 0 is about -85.33 ms.
-            _IR_PlotTime(n) = (n - 4096D) * 1000.0 / Fs
+            _IR_PlotTime(n) = (n - FFT_SIZE \ 2) * 1000.0 / Fs
         Next
 
         ' IR.Length must not exceed 8192, or the copy below leaves the buffer.
@@ -667,7 +663,7 @@ Public Class ImpulseResponseMeter
         'Allocate FFT FFT_SIZE samples
         ReDim _IR_PlotSamples(FFT_SIZE - 1)
         For n = 0 To IR.Length - 1
-            _IR_PlotSamples(4096 - PeakIdx + n) = IR(n)
+            _IR_PlotSamples(FFT_SIZE \ 2 - PeakIdx + n) = IR(n)
         Next
         IR_FFT = FFT.FFT_Radix2(False, Utils.FFTShift(_IR_PlotSamples), FFT_SIZE)
 
@@ -828,12 +824,12 @@ Public Class ImpulseResponseMeter
         If (FFT_SIZE <= FFTsize) Then
             ' Truncate high-frequency ripple if algorithm specifies
             For n As Integer = 0 To FFT_SIZE - 1
-                _ExtIr(n) = MagnY(hFFTSize - 4096 + n) * fc
+                _ExtIr(n) = MagnY(hFFTSize - FFT_SIZE \ 2 + n) * fc
             Next
         Else
             ' Zero-pad
             For n As Integer = 0 To FFTsize - 1
-                _ExtIr(n + 4096 - hFFTSize) = MagnY(n) * fc
+                _ExtIr(n + FFT_SIZE \ 2 - hFFTSize) = MagnY(n) * fc
             Next
         End If
         Return _ExtIr
