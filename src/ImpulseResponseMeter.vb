@@ -539,7 +539,6 @@ Public Class ImpulseResponseMeter
         Dim SgnDB() As Integer
         Dim ix As Integer, count As Integer, dBMax As Double, dBSum As Double, dBTot As Double
         Dim dBGain As Double
-        Dim NormFactor As Double
 
 
         ReDim SgnDB(N - 1)
@@ -599,9 +598,7 @@ Public Class ImpulseResponseMeter
         dBGain += iMin * 0.2
 
         ' Converts dB to amplitude: 10^(dB / 20).
-        NormFactor = 10D ^ (dBGain * 0.05)
-
-        Return NormFactor
+        Return 10D ^ (dBGain * 0.05)
     End Function
 
     Public Function FFT_Filt(ByVal Filter() As Double, ByVal x() As Double) As Double()
@@ -707,7 +704,7 @@ Public Class ImpulseResponseMeter
         Dim hFFTSize As Integer
         Dim FFTRes As Double
         Dim MinMag As Double
-        Dim c1, Spl21, Spl22 As Double
+        Dim Spl21, Spl22 As Double
         Dim k As Integer
 
         If _Seed = 0 Then Return Nothing
@@ -787,10 +784,9 @@ Public Class ImpulseResponseMeter
                 FracIndex = 1D / (a - MinMag)
             End While
 
-            c1 = Math.Log10((CDbl(k) * FFTRes))
             ' Linear interpolation in log frequency; Spl21 + Spl22 = 1.
-            Spl21 = (c1 - MinMag) * FracIndex
-            Spl22 = (a - c1) * FracIndex
+            Spl21 = (Index - MinMag) * FracIndex
+            Spl22 = (a - Index) * FracIndex
 
             B = modMagCorrdB(kA) * Spl21 + modMagCorrdB(kA - 1) * Spl22
             PhaseY = UnwrappedPhase(kA) * Spl21 + UnwrappedPhase(kA - 1) * Spl22
@@ -839,7 +835,7 @@ Public Class ImpulseResponseMeter
     Public Function Window(ByRef IR() As Double, ByVal WinType As Integer, ByVal usLen As Integer, ByVal SamplingRate As Integer) As Integer Implements IImpulseResponseMeter.Window
 
         Dim WinSamples() As Double
-        Dim PeakLoc, nStart, nEnd, LenN, DeltaSamples, LenM, WinStart As Integer
+        Dim PeakLoc, nStart, nEnd, DeltaSamples, LenM As Integer
 
         If _Seed = 0 Then Return 0
 
@@ -867,15 +863,10 @@ Public Class ImpulseResponseMeter
             nStart = PeakLoc - DeltaSamples
         End If
 
-        ' Half-window left and right of peak location
-        LenN = DeltaSamples
-
         ' Total kernel length
         LenM = 2 * DeltaSamples + 1
 
         ReDim _IR_Samples(LenM - 1)
-
-        WinStart = nStart
 
         ' Tukey taper with a 0.3 cosine fraction.
         WinSamples = SeedMathLibv15.Window.TukeyWin(LenM, 0.3)
@@ -884,11 +875,11 @@ Public Class ImpulseResponseMeter
         ' WinType 0 keeps the samples untapered. Any other value applies the taper.
         If WinType = 0 Then
             For i As Integer = 0 To LenM - 1
-                _IR_Samples(i) = IR(WinStart + i)
+                _IR_Samples(i) = IR(nStart + i)
             Next
         Else
             For i As Integer = 0 To LenM - 1
-                _IR_Samples(i) = IR(WinStart + i) * WinSamples(i)
+                _IR_Samples(i) = IR(nStart + i) * WinSamples(i)
             Next
 
         End If
