@@ -693,7 +693,7 @@ Public Class ImpulseResponseMeter
 
     Public Function InterpolateMeasure(ByRef Freq() As Double, ByRef MagndB() As Double, ByRef PhaseDeg() As Double) As Double() Implements IImpulseResponseMeter.InterpolateMeasure
 
-        Dim a, B, FracIndex As Double, kA As Integer, Index As Double, FFTsize As Integer
+        Dim UpperLogFreq, B, FracIndex As Double, kA As Integer, Index As Double, FFTsize As Integer
         Dim C() As Complex.ComplexDouble
         Dim FFTdata() As Complex.ComplexDouble
         Dim MagnY() As Double
@@ -703,7 +703,7 @@ Public Class ImpulseResponseMeter
         Dim Mag As Double
         Dim hFFTSize As Integer
         Dim FFTRes As Double
-        Dim MinMag As Double
+        Dim LowerLogFreq As Double
         Dim Spl21, Spl22 As Double
         Dim k As Integer
 
@@ -762,10 +762,10 @@ Public Class ImpulseResponseMeter
         ' 10^(dB/20) is ill-conditioned
         ' Linear interpolation for magnitude
         kA = 1 ' Extrapolation lower bound
-        MinMag = -4D
-        a = Math.Log10(modMagCorrFreq(1))
+        LowerLogFreq = -4D
+        UpperLogFreq = Math.Log10(modMagCorrFreq(1))
         ' Index 0 is treated as lying at log10 f = -4 because log10 of 0 Hz is undefined.
-        FracIndex = 1D / (a - MinMag) 'lower extrapolation 
+        FracIndex = 1D / (UpperLogFreq - LowerLogFreq) 'lower extrapolation 
         ReDim C(FFTsize - 1)
         For i As Integer = 0 To FFTsize - 1
             C(i) = New Complex.ComplexDouble
@@ -777,16 +777,16 @@ Public Class ImpulseResponseMeter
             Index = Math.Log10(CDbl(k) * FFTRes)
             ' Advances to the pair of points that brackets this bin. The last point must reach
             ' 24000 Hz, which the appended Nyquist point guarantees.
-            While (Index > a)
+            While (Index > UpperLogFreq)
                 kA += 1
-                MinMag = a
-                a = Math.Log10(modMagCorrFreq(kA))
-                FracIndex = 1D / (a - MinMag)
+                LowerLogFreq = UpperLogFreq
+                UpperLogFreq = Math.Log10(modMagCorrFreq(kA))
+                FracIndex = 1D / (UpperLogFreq - LowerLogFreq)
             End While
 
             ' Linear interpolation in log frequency; Spl21 + Spl22 = 1.
-            Spl21 = (Index - MinMag) * FracIndex
-            Spl22 = (a - Index) * FracIndex
+            Spl21 = (Index - LowerLogFreq) * FracIndex
+            Spl22 = (UpperLogFreq - Index) * FracIndex
 
             B = modMagCorrdB(kA) * Spl21 + modMagCorrdB(kA - 1) * Spl22
             PhaseY = UnwrappedPhase(kA) * Spl21 + UnwrappedPhase(kA - 1) * Spl22
