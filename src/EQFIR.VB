@@ -197,11 +197,11 @@ Public Class EQFIR
         Next
 
         If _SmoothingType = 0 Then
-            Window.Windowing(fCoeff, NrTaps, 0, 0)
+            Window.Windowing(fCoeff, NrTaps, Window.eWindowType.WT_RECT, 0)
         ElseIf _SmoothingType = 1 Then
-            Window.Windowing(fCoeff, NrTaps, 4, 0)
+            Window.Windowing(fCoeff, NrTaps, Window.eWindowType.WT_HAMMING, 0)
         Else
-            Window.Windowing(fCoeff, NrTaps, 5, 0)
+            Window.Windowing(fCoeff, NrTaps, Window.eWindowType.WT_BLACKMAN, 0)
         End If
 
         fEqInput = FFT.FFT_Radix2(False, fCoeff, _NrFreqPoints)
