@@ -344,7 +344,7 @@ Partial Public Class FIR
 
         ' .... Generate Selected Filter Type ....................................................
         Select Case FType
-            Case 0
+            Case eFilterType.FTYPE_LP
                 ' .... Lowpass Filter Function ............................................
                 For n = 0 To Taps - 1
                     ' k is the offset from the centre, e.g. Taps = 5 gives -2 to 2. For even
@@ -352,7 +352,7 @@ Partial Public Class FIR
                     k = n - (Taps - 1) / 2
                     fCoeff(n) = W1 * Utils.Sinc(W1 * k * Pi)
                 Next
-            Case 1
+            Case eFilterType.FTYPE_HP
                 If Taps Mod 2 = 1 Then
                     ' .... Highpass Odd Length .............................................
                     For n = 0 To Taps - 1
@@ -371,7 +371,7 @@ Partial Public Class FIR
                         End If
                     Next
                 End If
-            Case 2
+            Case eFilterType.FTYPE_BP
                 ' .... Bandpass Filter Function ...........................................
                 Wl = W1
                 Wh = 2 * Fc2 / SampleRate
@@ -385,7 +385,7 @@ Partial Public Class FIR
                         fCoeff(n) = (Math.Sin(Wh * k * Pi) - Math.Sin(Wl * k * Pi)) / Pi / k
                     End If
                 Next
-            Case 3
+            Case eFilterType.FTYPE_NT
                 ' .... Notch Filter Function ..............................................
                 Wl = W1
                 Wh = 2 * Fc2 / SampleRate
@@ -481,7 +481,7 @@ Partial Public Class FIR
         ' .... Tables ............................................................................
         Dim BIQUAD As Double
 
-        If FType = 0 Then
+        If FType = eFilterType.FTYPE_LP Then
             ' ******************************************************************************
             ' .... LOWPASS 1024 ...........................................................
             ' ******************************************************************************
@@ -552,7 +552,7 @@ Partial Public Class FIR
                 fCoeff(i4) = fCoeff(Taps - i4)
             Next
 
-        ElseIf FType = 1 Then
+        ElseIf FType = eFilterType.FTYPE_HP Then
             ' ******************************************************************************
             ' .... HIGHPASS ...............................................................
             ' ******************************************************************************
@@ -625,7 +625,7 @@ Partial Public Class FIR
                 fCoeff(i6) = -fCoeff(i6)
             Next
             fCoeff(LC_LP_Ex1) = 1 + fCoeff(LC_LP_Ex1)
-        ElseIf FType = 2 Then
+        ElseIf FType = eFilterType.FTYPE_BP Then
 
             ' ******************************************************************************
             ' .... BANDPASS ...............................................................

@@ -114,22 +114,22 @@ Public Class XOver3FIR
             Return 0
         End If
 
-        If LowPassFilter.WinFilterGen(NumTaps, 0, Fc1, 0, WType, StopBandAtt, False) Then
+        If LowPassFilter.WinFilterGen(NumTaps, FIR.eFilterType.FTYPE_LP, Fc1, 0, WType, StopBandAtt, False) Then
             Return 1
         End If
 
-        If BandPassFilter.WinFilterGen(NumTaps, 2, Fc1, Fc2, WType, StopBandAtt, False) Then
+        If BandPassFilter.WinFilterGen(NumTaps, FIR.eFilterType.FTYPE_BP, Fc1, Fc2, WType, StopBandAtt, False) Then
             Return 2
         End If
 
         ' Below half of this class's rate the top band is a band-pass from Fc2 to Fc3, otherwise a
         ' high-pass at Fc2. Example: at 48000 Hz, Fc3 of 24000 or more gives the high-pass.
         If (Fc3 < Fs / 2) Then
-            If HighPassFilter.WinFilterGen(NumTaps, 2, Fc2, Fc3, WType, StopBandAtt, False) Then
+            If HighPassFilter.WinFilterGen(NumTaps, FIR.eFilterType.FTYPE_BP, Fc2, Fc3, WType, StopBandAtt, False) Then
                 Return 3
             End If
         Else
-            If HighPassFilter.WinFilterGen(NumTaps, 1, Fc2, 0, WType, StopBandAtt, False) Then
+            If HighPassFilter.WinFilterGen(NumTaps, FIR.eFilterType.FTYPE_HP, Fc2, 0, WType, StopBandAtt, False) Then
                 Return 3
             End If
         End If

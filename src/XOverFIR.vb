@@ -69,11 +69,11 @@ Public Class XOverFIR
             Return 0
         End If
 
-        If LowPassFilter.WinFilterGen(NumTaps, 0, Fc, 0, WType, StopBandAtt, False) Then
+        If LowPassFilter.WinFilterGen(NumTaps, FIR.eFilterType.FTYPE_LP, Fc, 0, WType, StopBandAtt, False) Then
             Return 1
         End If
 
-        If HighPassFilter.WinFilterGen(NumTaps, 1, Fc, 0, WType, StopBandAtt, False) Then
+        If HighPassFilter.WinFilterGen(NumTaps, FIR.eFilterType.FTYPE_HP, Fc, 0, WType, StopBandAtt, False) Then
             Return 2
         End If
 
