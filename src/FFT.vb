@@ -34,7 +34,7 @@ Public Module FFT
     Private Function ReverseBits(ByVal index As Integer, ByVal numBits As Integer) As Integer
         Dim rev As Integer
         For I As Integer = 0 To numBits - 1
-            rev = (rev * 2) Or CType((index And 1), Integer)
+            rev = (rev * 2) Or (index And 1)
             index = index \ 2
         Next
         Return rev
@@ -73,7 +73,7 @@ Public Module FFT
             c = 1.0
             s = 0.0
             Dim wr As Double = Math.Cos(PI2 / n)
-            Dim ws As Double = Math.Sin(ts * 2 * Math.PI / n)
+            Dim ws As Double = Math.Sin(ts * PI2 / n)
             Dim jy1 As Integer, jy2 As Integer
 
             For j As Integer = 0 To m - 1
