@@ -16,7 +16,7 @@ Public Class IASIO
         Return AsioOut.GetDriverNames()
     End Function
     ''' <summary>
-    '''  Is Device Availablrle
+    '''  Is Device Available
     ''' </summary>
     Public Function IsDeviceAvailable(ByVal DevIndex As Integer) As Boolean Implements _IASIO.IsDeviceAvailable
         ' A device counts as available when its driver opens without throwing. It is released at

@@ -51,7 +51,7 @@ Public Class SpectrumAnalyzer
     ''' </summary>
     Public Function StartAcquire(ByVal DevIndex As Integer, ByVal RecCh As Integer, ByVal SamplingRate As Integer) As String Implements _PSD.StartAcquire
         Dim ErrMsg As String
-        Dim ErrMsgArray() As String
+        Dim AvailableDevices() As String
         Dim i As Integer
 
         If _Seed = 0 Then Return ""
@@ -59,10 +59,10 @@ Public Class SpectrumAnalyzer
         Try
             AsioDev = New NAudio.Wave.AsioOut(DevIndex)
         Catch
-            ErrMsgArray = AsioDrivers.GetAvailableAsioDrivers()
-            If (DevIndex >= 0) And (DevIndex < ErrMsgArray.Length) Then
+            AvailableDevices = AsioDrivers.GetAvailableAsioDrivers()
+            If (DevIndex >= 0) And (DevIndex < AvailableDevices.Length) Then
                 DeviceClose()
-                ErrMsg = "Can't open " & ErrMsgArray(DevIndex) & " device"
+                ErrMsg = "Can't open " & AvailableDevices(DevIndex) & " device"
             Else
                 DeviceClose()
                 ErrMsg = "Can't open ASIO device"
