@@ -93,14 +93,14 @@ Public Class XOver3FIR
             ' Sums linear magnitudes, not complex responses, so phase between bands does not
             ' enter. The other two arrays must be at least as long; 1E-10 floors a zero sum at
             ' -200 dB.
-            Dim XOverTag(LowPassFilter.FilterResMagnLinear.Length - 1) As Double
+            Dim SumMagndB(LowPassFilter.FilterResMagnLinear.Length - 1) As Double
             Dim i As Integer = 0
 
-            For i = 0 To XOverTag.Length - 1
-                XOverTag(i) = 20 * Math.Log10(LowPassFilter.FilterResMagnLinear(i) + BandPassFilter.FilterResMagnLinear(i) + HighPassFilter.FilterResMagnLinear(i) + 10 ^ -10)
+            For i = 0 To SumMagndB.Length - 1
+                SumMagndB(i) = 20 * Math.Log10(LowPassFilter.FilterResMagnLinear(i) + BandPassFilter.FilterResMagnLinear(i) + HighPassFilter.FilterResMagnLinear(i) + 10 ^ -10)
             Next
 
-            Return XOverTag
+            Return SumMagndB
         End Get
     End Property
 
