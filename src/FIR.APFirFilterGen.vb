@@ -59,7 +59,7 @@ Partial Public Class FIR
         Dim NoBand2 As Boolean = False
 
         Select Case FType1
-            Case 2
+            Case HpLpFilterType.HPLP_BW_2
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableBW2Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBW2Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableBW2Ripple010Fs48
@@ -73,7 +73,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 3
+            Case HpLpFilterType.HPLP_LR_2
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableLR2Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableLR2Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableLR2Ripple010Fs48
@@ -100,7 +100,7 @@ Partial Public Class FIR
                     End If
                 Next
 
-            Case 4
+            Case HpLpFilterType.HPLP_BS_2
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableBS2Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBS2Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableBS2Ripple010Fs48
@@ -111,7 +111,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 6
+            Case HpLpFilterType.HPLP_BW_4
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableBW4Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBW4Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableBW4Ripple010Fs48
@@ -127,7 +127,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 7
+            Case HpLpFilterType.HPLP_LR_4
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableLR4Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableLR4Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableLR4Ripple010Fs48
@@ -141,7 +141,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 8
+            Case HpLpFilterType.HPLP_BS_4
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableBS4Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBS4Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableBS4Ripple010Fs48
@@ -158,7 +158,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 9
+            Case HpLpFilterType.HPLP_BW_6
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableBW6Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBW6Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableBW6Ripple010Fs48
@@ -179,7 +179,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 10
+            Case HpLpFilterType.HPLP_LR_6
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableLR6Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableLR6Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableLR6Ripple010Fs48
@@ -200,7 +200,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 11
+            Case HpLpFilterType.HPLP_BW_8
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableBW8Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBW8Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableBW8Ripple010Fs48
@@ -226,7 +226,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 12
+            Case HpLpFilterType.HPLP_LR_8
                 Band1TapsRipple002 = APFIR_Tables.APFIR_TapsTableLR8Ripple002Fs48
                 Band1OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableLR8Ripple002Fs48
                 Band1TapsRipple010 = APFIR_Tables.APFIR_TapsTableLR8Ripple010Fs48
@@ -254,7 +254,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 15
+            Case HpLpFilterType.HPLP_HARDMAN
                 ' Q1 is compared for exact equality with these literals. Any other value,
                 ' including one that differs only by rounding, falls to the last table set.
                 If Q1 = 1.0 Then
@@ -314,7 +314,7 @@ Partial Public Class FIR
         End Select
         ' Band 2's phase is added on top of band 1's in the same TargetPhase array.
         Select Case FType2
-            Case 2
+            Case HpLpFilterType.HPLP_BW_2
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableBW2Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBW2Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableBW2Ripple010Fs48
@@ -325,7 +325,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 3
+            Case HpLpFilterType.HPLP_LR_2
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableLR2Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableLR2Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableLR2Ripple010Fs48
@@ -347,7 +347,7 @@ Partial Public Class FIR
                     End If
                 Next
 
-            Case 4
+            Case HpLpFilterType.HPLP_BS_2
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableBS2Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBS2Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableBS2Ripple010Fs48
@@ -358,7 +358,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 6
+            Case HpLpFilterType.HPLP_BW_4
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableBW4Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBW4Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableBW4Ripple010Fs48
@@ -374,7 +374,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 7
+            Case HpLpFilterType.HPLP_LR_4
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableLR4Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableLR4Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableLR4Ripple010Fs48
@@ -385,7 +385,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 8
+            Case HpLpFilterType.HPLP_BS_4
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableBS4Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBS4Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableBS4Ripple010Fs48
@@ -402,7 +402,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 9
+            Case HpLpFilterType.HPLP_BW_6
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableBW6Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBW6Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableBW6Ripple010Fs48
@@ -423,7 +423,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 10
+            Case HpLpFilterType.HPLP_LR_6
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableLR6Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableLR6Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableLR6Ripple010Fs48
@@ -444,7 +444,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 11
+            Case HpLpFilterType.HPLP_BW_8
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableBW8Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableBW8Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableBW8Ripple010Fs48
@@ -470,7 +470,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 12
+            Case HpLpFilterType.HPLP_LR_8
                 Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableLR8Ripple002Fs48
                 Band2OffsetsRipple002 = APFIR_Tables.APFIR_OffsetTableLR8Ripple002Fs48
                 Band2TapsRipple010 = APFIR_Tables.APFIR_TapsTableLR8Ripple010Fs48
@@ -496,7 +496,7 @@ Partial Public Class FIR
                     State.TargetPhase(ii) = State.TargetPhase(ii) + PhaseResponse(ii)
                 Next
 
-            Case 15
+            Case HpLpFilterType.HPLP_HARDMAN
                 ' The same exact matching on Q2 as for band 1.
                 If Q2 = 1.0 Then
                     Band2TapsRipple002 = APFIR_Tables.APFIR_TapsTableNXF75Ripple002Fs48
